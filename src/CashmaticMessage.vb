@@ -281,8 +281,8 @@ Public Class CashmaticMessage
     Friend Function AllDataReceived() As Boolean
         ' The message counts as complete when the buffer starts with STX and currently ends with
         ' ETX. An empty buffer makes First throw rather than return False.
-        If Me.bMessage.First.Equals(&H2) Then
-            Return Me.bMessage.Last.Equals(&H3)
+        If Me.bMessage.First = &H2 Then
+            Return Me.bMessage.Last = &H3
         Else
             Return False
         End If

@@ -282,7 +282,7 @@ Public Class CashmaticProtocol
             Trace.WriteLine("Transaction closed!", "Cashmatic")
             ' Runs on success and on failure, so the full exchange is always logged. Messages are
             ' separated by a blank line.
-            Call Log(String.Join(Environment.NewLine & Environment.NewLine, lstCashmaticMessages.Select(Function(f) f.ToString).ToArray))
+            Call Log(String.Join(Environment.NewLine & Environment.NewLine, lstCashmaticMessages.Select(Function(f) f.FriendlyMessage).ToArray))
         End Try
 
         Return Not blnError
