@@ -78,9 +78,11 @@ Public Class CashmaticProtocolTests
     Public Sub AbortDuringSaleCancelsTheMachinesTransaction()
         Dim oMachine As New CashMachine(0, 0, 10000)
         Dim tRun As Task(Of Boolean) = Task.Run(Function() Run(oMachine.Port, 5D, False))
-        While Not lstProgress.ToArray.Any(Function(s) s.StartsWith("Tendered"))
-            Threading.Thread.Sleep(20)
-        End While
+        PumpUntil(Function()
+                      SyncLock lstProgress
+                          Return lstProgress.Any(Function(s) s.StartsWith("Tendered"))
+                      End SyncLock
+                  End Function)
         Assert.True(oMachine.TransactionOpen)
         oProtocol.AbortTransaction()
         Assert.False(tRun.Result)
