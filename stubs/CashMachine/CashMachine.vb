@@ -91,7 +91,7 @@ Public Class CashMachine
     End Sub
 
     ''' <summary>The reply to one request frame, echoing its ID.</summary>
-    Public Function Reply(bFrame() As Byte) As Byte()
+    Private Function Reply(bFrame() As Byte) As Byte()
         Dim iLength As Integer = If(bFrame.Length > 3, bFrame(3) - &H20, -1)
         Dim bId As Byte = If(bFrame.Length > 2, bFrame(2), 0)
         If bFrame(0) <> &H2 OrElse iLength < 1 OrElse bFrame.Length <> iLength + 23 Then Return Frame(bId, {ChecksumError})
