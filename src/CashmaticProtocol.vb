@@ -21,6 +21,7 @@ Public Class CashmaticProtocol
     Public Property CashbackAount As Decimal = 0
 
     Const K_BufferSize As Integer = 1024
+    Const K_CancelReplyTimeout As Integer = 10000
 
     Public ReadOnly lstCashmaticMessages As New List(Of CashmaticMessage)
     ''' <summary>
@@ -66,6 +67,7 @@ Public Class CashmaticProtocol
 
         Trace.WriteLine("Initialising variables ...", "Cashmatic")
         Dim blnError As Boolean = False
+        Dim blnTransactionStarted As Boolean = False
         _AbortingTransaction = False
 
         Trace.WriteLine("Clearing Message list...", "Cashmatic")
@@ -159,6 +161,7 @@ Public Class CashmaticProtocol
 
 #Region "Start Transaction"
 
+            blnTransactionStarted = True
             lstCashmaticMessages.Add(New CashmaticMessage)
             oMessage = lstCashmaticMessages.Last
 
@@ -260,9 +263,10 @@ Public Class CashmaticProtocol
             blnError = True
             Try
                 ' Runs before Finally closes the connection, so the cancel request can still reach
-                ' the machine. A failed cancel is only traced, so the original error is still
-                ' reported.
-                CancelTransaction()
+                ' the machine. Only a transaction that this call started is cancelled, never one
+                ' found open before it. A failed cancel is only traced, so the original error is
+                ' still reported.
+                If blnTransactionStarted Then CancelTransaction()
             Catch oCancelEx As Exception
                 Trace.WriteLine($"Error: {oCancelEx.Message}", "Cashmatic")
             End Try
@@ -313,6 +317,10 @@ Public Class CashmaticProtocol
 
             If J2.VirtualKey.KeyState(J2.VirtualKey.enumVKey.VK_LCONTROL) AndAlso J2.VirtualKey.KeyState(J2.VirtualKey.enumVKey.VK_SHIFT) Then
                 Throw New myAppException("User cancelled the transaction manually!")
+            End If
+
+            If Not IsConnected() Then
+                Throw New myAppException("TCP Client Disconnected!")
             End If
 
             Threading.Thread.Sleep(200)
@@ -398,8 +406,15 @@ Public Class CashmaticProtocol
         RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Cancel Request Sent! Waiting for reply!")
         Trace.WriteLine("Cancel request sent. Waiting for reply.", "Cashmatic")
 
-        ' This wait has no cancel check and no timeout. It ends only when the machine answers.
+        ' This wait has no cancel check. It ends when the machine answers, disconnects or has not
+        ' answered within K_CancelReplyTimeout ms.
+        Dim oWatch As Stopwatch = Stopwatch.StartNew
         While Not oStream.DataAvailable
+
+            If Not IsConnected() OrElse oWatch.ElapsedMilliseconds > K_CancelReplyTimeout Then
+                Trace.WriteLine("Error: No reply to the cancel request", "Cashmatic")
+                Throw New myAppException("No reply to the cancel request!")
+            End If
 
             Threading.Thread.Sleep(200)
 

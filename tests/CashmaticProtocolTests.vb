@@ -1,3 +1,5 @@
+Imports System.Net
+Imports System.Net.Sockets
 Imports Cashmatic_PI
 Imports IBSPI
 
@@ -63,6 +65,8 @@ Public Class CashmaticProtocolTests
         Assert.False(Run(oMachine.Port, amount, False))
         Assert.Equal(expected, lstProgress.Last)
         Assert.Contains("Error: " & expected, lstLog)
+        ' A transaction found open belongs to another sale or refund: it is left open.
+        Assert.Equal(busy, oMachine.TransactionOpen)
     End Sub
 
     <Fact>
@@ -90,6 +94,40 @@ Public Class CashmaticProtocolTests
         Assert.Equal(&H23, oMachine.Commands.Last)
         Assert.False(oMachine.TransactionOpen)
     End Sub
+
+    <Fact>
+    Public Sub AbortEndsWhenTheMachineDoesNotAnswerTheCancel()
+        Dim oMachine As New CashMachine(0, 0, 10000)
+        Dim tRun As Task(Of Boolean) = Task.Run(Function() Run(MuteCancelProxy(oMachine.Port), 5D, False))
+        PumpUntil(Function()
+                      SyncLock lstProgress
+                          Return lstProgress.Any(Function(s) s.StartsWith("Tendered"))
+                      End SyncLock
+                  End Function)
+        oProtocol.AbortTransaction()
+        Assert.True(tRun.Wait(30000), "no end after the unanswered cancel")
+        Assert.False(tRun.Result)
+        Assert.Equal("User cancelled the transaction manually!", lstProgress.Last)
+    End Sub
+
+    ''' <summary>Passes one connection on to the machine, but swallows cancel requests (0x23).</summary>
+    Private Function MuteCancelProxy(port As Integer) As Integer
+        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        Task.Run(Sub()
+                     Using oClient As TcpClient = oListener.AcceptTcpClient, oMachine As New TcpClient(Settings(port).CashmaticIP, port)
+                         Dim oIn As NetworkStream = oClient.GetStream, oOut As NetworkStream = oMachine.GetStream
+                         Task.Run(Sub() oOut.CopyTo(oIn))
+                         Dim b(1023) As Byte
+                         Dim n As Integer = oIn.Read(b, 0, b.Length)
+                         While n > 0
+                             If b(4) <> &H23 Then oOut.Write(b, 0, n)
+                             n = oIn.Read(b, 0, b.Length)
+                         End While
+                     End Using
+                 End Sub)
+        Return CType(oListener.LocalEndpoint, IPEndPoint).Port
+    End Function
 
     <Fact>
     Public Sub ExchangeLogHoldsEveryMessagesBytes()
