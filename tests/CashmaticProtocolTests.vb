@@ -78,15 +78,20 @@ Public Class CashmaticProtocolTests
         Assert.StartsWith("Error: ", lstLog.First)
     End Sub
 
-    <Fact>
-    Public Sub AbortDuringSaleCancelsTheMachinesTransaction()
-        Dim oMachine As New CashMachine(0, 0, 10000)
-        Dim tRun As Task(Of Boolean) = Task.Run(Function() Run(oMachine.Port, 5D, False))
+    ''' <summary>Waits until the machine has reported the sale open (a "Tendered" progress).</summary>
+    Private Sub PumpUntilTendered()
         PumpUntil(Function()
                       SyncLock lstProgress
                           Return lstProgress.Any(Function(s) s.StartsWith("Tendered"))
                       End SyncLock
                   End Function)
+    End Sub
+
+    <Fact>
+    Public Sub AbortDuringSaleCancelsTheMachinesTransaction()
+        Dim oMachine As New CashMachine(0, 0, 10000)
+        Dim tRun As Task(Of Boolean) = Task.Run(Function() Run(oMachine.Port, 5D, False))
+        PumpUntilTendered()
         Assert.True(oMachine.TransactionOpen)
         oProtocol.AbortTransaction()
         Assert.False(tRun.Result)
@@ -99,11 +104,7 @@ Public Class CashmaticProtocolTests
     Public Sub AbortEndsWhenTheMachineDoesNotAnswerTheCancel()
         Dim oMachine As New CashMachine(0, 0, 10000)
         Dim tRun As Task(Of Boolean) = Task.Run(Function() Run(MuteCancelProxy(oMachine.Port), 5D, False))
-        PumpUntil(Function()
-                      SyncLock lstProgress
-                          Return lstProgress.Any(Function(s) s.StartsWith("Tendered"))
-                      End SyncLock
-                  End Function)
+        PumpUntilTendered()
         oProtocol.AbortTransaction()
         Assert.True(tRun.Wait(30000), "no end after the unanswered cancel")
         Assert.False(tRun.Result)
