@@ -295,14 +295,14 @@ Public Class CashmaticMessage
         ' Verifica che il messaggio sia stato ricevuto
         If Not AllDataReceived() Then Throw New myAppException("Not all data received!")
         ' Copia il messaggio interno all'interno
-        Dim noESCaraacter As Boolean = False 'Cleanup second ESC CashMatic bug (CashMatic BUG)
+        Dim lAfterETX As Boolean = False 'Cleanup second ESC CashMatic bug (CashMatic BUG)
         ' Keeps bytes up to and including the first ETX. Later bytes belong to the next reply and
         ' are moved to bUnusedMessage for the caller.
         Dim b() As Byte = bMessage.TakeWhile(Function(f)
-                                                 If noESCaraacter Then
+                                                 If lAfterETX Then
                                                      Return False
                                                  End If
-                                                 noESCaraacter = f.Equals(J2.enumASCII.ETX.GetByteReference)
+                                                 lAfterETX = f.Equals(J2.enumASCII.ETX.GetByteReference)
                                                  Return True
                                              End Function).ToArray
         ' Se ci sono dati non utilizzabili, vengono restituiti a parte
@@ -366,13 +366,12 @@ Public Class CashmaticMessage
     ''' </summary>
     Private Function CalculateCRC(ByVal bBytesForCRC() As Byte, ByVal bSeed As Byte) As Byte()
         'Company's communication protocol say the calculation seed must be 0x55 = 85
-        Dim bco As Byte = bSeed
+        Dim bChecksum As Byte = bSeed
         Dim bCRC() As Byte = {}
         For Each b As Byte In bBytesForCRC
-            bco = bco Xor b
+            bChecksum = bChecksum Xor b
         Next
-        Dim tTemp() As String = bco.ToString("X2").SplitByLength(1)
-        For Each szTemp As String In tTemp
+        For Each szTemp As String In bChecksum.ToString("X2").SplitByLength(1)
             bCRC = bCRC.Append({CByte(Asc(szTemp))})
         Next
         Return bCRC
@@ -382,7 +381,7 @@ Public Class CashmaticMessage
         ' Byte header.
         Dim bReturn() As Byte = {}
         ' STX+ADDR+ID+LEN+DATA+K_CRC+ETX
-        Dim bHead() As Byte = {&H32, iMessageID, bBody.Count + &H20}
+        Dim bHead() As Byte = {K_Address, iMessageID, bBody.Count + &H20}
         ' The header takes the current ID before the caller's counter moves on. After 0xFF the
         ' counter restarts at 0x20, so the increment never overflows.
         If iMessageID = &HFF Then
