@@ -27,7 +27,7 @@ Public Class CashmaticProtocol
     ''' <summary>
     ''' Set back to 32 at the start of every transaction and passed to each Set* call.
     ''' </summary>
-    Private iMessageID As Object = 32
+    Private iMessageID As Byte = 32
     Private _AbortingTransaction As Boolean = False
 
     Private oClient As TcpClient = Nothing
@@ -128,9 +128,9 @@ Public Class CashmaticProtocol
 
                     If oStream.DataAvailable Then
                         ' Incoming message may be larger than the buffer size.
-                        Dim s As Byte() = New Byte(K_BufferSize) {}
-                        Dim iNumberOfBytesRead As Integer = oStream.Read(s, 0, K_BufferSize)
-                        oMessage.ReceivedData(s.Take(iNumberOfBytesRead).ToArray)
+                        Dim bBuffer As Byte() = New Byte(K_BufferSize) {}
+                        Dim iNumberOfBytesRead As Integer = oStream.Read(bBuffer, 0, K_BufferSize)
+                        oMessage.ReceivedData(bBuffer.Take(iNumberOfBytesRead).ToArray)
                     End If
 
                 Loop Until oMessage.AllDataReceived()
@@ -201,9 +201,9 @@ Public Class CashmaticProtocol
 
                     If oStream.DataAvailable Then
                         ' Incoming message may be larger than the buffer size.
-                        Dim s As Byte() = New Byte(K_BufferSize) {}
-                        Dim iNumberOfBytesRead As Integer = oStream.Read(s, 0, K_BufferSize)
-                        oMessage.ReceivedData(s.Take(iNumberOfBytesRead).ToArray)
+                        Dim bBuffer As Byte() = New Byte(K_BufferSize) {}
+                        Dim iNumberOfBytesRead As Integer = oStream.Read(bBuffer, 0, K_BufferSize)
+                        oMessage.ReceivedData(bBuffer.Take(iNumberOfBytesRead).ToArray)
                     End If
 
                 Loop Until oMessage.AllDataReceived()
@@ -342,9 +342,9 @@ Public Class CashmaticProtocol
 
                 If oStream.DataAvailable Then
                     ' Incoming message may be larger than the buffer size.
-                    Dim s As Byte() = New Byte(K_BufferSize) {}
-                    Dim iNumberOfBytesRead As Integer = oStream.Read(s, 0, K_BufferSize)
-                    oRetVal.ReceivedData(s.Take(iNumberOfBytesRead).ToArray)
+                    Dim bBuffer As Byte() = New Byte(K_BufferSize) {}
+                    Dim iNumberOfBytesRead As Integer = oStream.Read(bBuffer, 0, K_BufferSize)
+                    oRetVal.ReceivedData(bBuffer.Take(iNumberOfBytesRead).ToArray)
                 End If
 
             Loop Until oRetVal.AllDataReceived()
@@ -432,9 +432,9 @@ Public Class CashmaticProtocol
 
                 If oStream.DataAvailable Then
                     ' Incoming message may be larger than the buffer size.
-                    Dim s As Byte() = New Byte(K_BufferSize) {}
-                    Dim iNumberOfBytesRead As Integer = oStream.Read(s, 0, K_BufferSize)
-                    oRetVal.ReceivedData(s.Take(iNumberOfBytesRead).ToArray)
+                    Dim bBuffer As Byte() = New Byte(K_BufferSize) {}
+                    Dim iNumberOfBytesRead As Integer = oStream.Read(bBuffer, 0, K_BufferSize)
+                    oRetVal.ReceivedData(bBuffer.Take(iNumberOfBytesRead).ToArray)
                 End If
 
             Loop Until oRetVal.AllDataReceived()
