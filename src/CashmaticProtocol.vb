@@ -18,7 +18,7 @@ Public Class CashmaticProtocol
     Public Property Settings As clsCashmaticPluginSettings = Nothing
 
     Public Property TenderedAmount As Decimal = 0
-    Public Property CashbackAount As Decimal = 0
+    Public Property CashbackAmount As Decimal = 0
 
     Const K_BufferSize As Integer = 1024
     Const K_CancelReplyTimeout As Integer = 10000

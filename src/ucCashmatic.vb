@@ -226,7 +226,7 @@ Public Partial Class ucCashmatic
                 If Not Decimal.TryParse(txtCashback.Text, dec) Then
                     dec = 0
                 End If
-                .CashbackAount = dec
+                .CashbackAmount = dec
             End With
 
             If _CashmaticProtocol.GetAuthorisation(Me.Returns) Then
@@ -318,7 +318,7 @@ Public Partial Class ucCashmatic
                 If Not Decimal.TryParse(txtCashback.Text, dec) Then
                     dec = 0
                 End If
-                .CashbackAount = dec
+                .CashbackAmount = dec
             End With
 
             ' A reversal runs the machine in the opposite direction to the original, so
